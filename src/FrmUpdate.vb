@@ -14,7 +14,7 @@ Public Class FrmUpdate
     Private T As Thread 'Thread
     Private s As Integer
     Private theNodeList As XmlNodeList
-    Private UpdateDownList As Hashtable
+    Private UpdateDownList As Specialized.OrderedDictionary
     Private UpdateFilePath As String
     Private Updatelist As Hashtable
     Private Updateserver As String
@@ -56,7 +56,7 @@ Public Class FrmUpdate
     Private Sub BeginUpdate()
         Me.UpdateFilePath = If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, Application.StartupPath.Length - 1), Application.StartupPath) + "\UpdateList.xml"
         Me.DownFliePath = If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, Application.StartupPath.Length - 1), Application.StartupPath) + "\UpdateFile\"
-        Me.UpdateDownList = New Hashtable
+        Me.UpdateDownList = New Specialized.OrderedDictionary
         Me.Updatelist = New Hashtable
         Me.InitializeComponent()
     End Sub
