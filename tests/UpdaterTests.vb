@@ -124,7 +124,7 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
-    Public Sub SilentRunAppliesTheUpdateWithoutWindow()
+    Public Sub SilentRunAppliesTheUpdateAndStartsMainProgram()
         served("data/City.txt") = "city 1.0"
         Dim started As String = RunUpdater("0 1 x", UpdateList(), UpdateList("data/City.txt=1.0"))
         Assert.Equal("city 1.0", Local("data/City.txt"))
