@@ -41,11 +41,7 @@ Public Class FrmUpdate
             End If
         End If
 
-        If args.Length >= 2 Then
-            If args(1).ToLower = "1" Then
-                BeginUpdate()
-            End If
-        End If
+        BeginUpdate()
         '接收从mainform传过来的值
         If (args.Length >= 3) Then
             OpenArgs = args(2)
@@ -335,6 +331,8 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
                     outStream = New FileStream(Filename, FileMode.Create)
                 Catch ex As Exception
                     ClassFileLog.WriteLog(ex.Message + "------  错误  Stream stream = new FileStream(Filename, FileMode.Create);")
+                    responseStream.Close()
+                    Throw
                 End Try
 
                 Dim doneBytes As Long = 0
@@ -347,7 +345,7 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
                     Catch ex As Exception
                         ClassFileLog.WriteLog(ex.Message + "------  错误   stream.Write(buffer, 0, i  );" + i.ToString)
                     End Try
-                    AddItem(n, CStr(doneBytes), CStr(totalbytes))
+                    AddItem(n, CStr(doneBytes), CStr(If(totalbytes < 0, doneBytes, totalbytes)))
                     i = responseStream.Read(buffer, 0, buffer.Length)
                 Loop
                 Try
@@ -405,7 +403,7 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
         End While
 
         Try
-            stopProcess("Customerinfo.exe")
+            stopProcess("Customerinfo")
 
             Dim copyFile As DirectoryInfo = Nothing
             Dim createdir As DirectoryInfo = Nothing

@@ -1,5 +1,5 @@
 Module Program
-    ' Arguments as FrmUpdate reads them: first "0" = no window, second "1" = start the update, third = handed on to the main program.
+    ' Arguments as FrmUpdate reads them: first "0" = no window, second "1" = forced update (every run updates), third = handed on to the main program.
     Sub Main(ByVal args() As String)
         Dim form As FrmUpdate = If(args.Length = 0, New FrmUpdate(), New FrmUpdate(args))
         If Not form.TopLevel Then ' silent: the form is no top-level window, so Application.Run neither shows it nor runs its Load

@@ -14,6 +14,7 @@ Public Class UpdaterTests
     Private ReadOnly listener As New HttpListener
     Private ReadOnly requests As New List(Of String)
     Private ReadOnly served As New Dictionary(Of String, String)
+    Private ReadOnly unsized As New List(Of String) ' sent with no Content-Length
     Private ReadOnly downloads As String() = {"ReadMe.txt", "data/City.txt", "Notes.txt", "data/Town.txt", "Help.txt"}
 
     Public Sub New()
@@ -41,7 +42,7 @@ Public Class UpdaterTests
                 End SyncLock
                 If served.ContainsKey(name) Then
                     Dim body As Byte() = Text.Encoding.UTF8.GetBytes(served(name))
-                    context.Response.ContentLength64 = body.Length
+                    If Not unsized.Contains(name) Then context.Response.ContentLength64 = body.Length
                     context.Response.OutputStream.Write(body, 0, body.Length)
                 Else
                     context.Response.StatusCode = 404
@@ -93,6 +94,7 @@ Public Class UpdaterTests
         For Each name As String In downloads.Concat({"x.txt"})
             served(name) = "new " & name
         Next
+        unsized.Add("Help.txt")
         Dim serverList As String = UpdateList("ReadMe.txt=1.1", "License.txt=1.0", "data/City.txt=1.0", "../x.txt=1", "Notes.txt=2", "data/Town.txt=1", "Help.txt=1")
         Dim started As String = RunUpdater("1 1 x", UpdateList("ReadMe.txt=1.0", "License.txt=1.0"), serverList)
         Assert.Equal(New String() {"UpdateList.xml"}.Concat(downloads), requests) ' in list order, as the rows that show their progress
@@ -115,8 +117,12 @@ Public Class UpdaterTests
     <Fact>
     Public Sub FailedDownloadIsRetriedAndLeavesNoFileWhileOthersApply()
         served("ReadMe.txt") = "readme 1.1"
-        Dim started As String = RunUpdater("1 1 x", UpdateList("ReadMe.txt=1.0"), UpdateList("Missing.txt=1", "ReadMe.txt=1.1"))
-        Assert.Equal(4, requests.FindAll(Function(name) name = "Missing.txt").Count)
+        served("Blocked.txt") = "blocked 1"
+        Directory.CreateDirectory(Path.Combine(folder, "UpdateFile", "Blocked.txt")) ' its download cannot be written
+        Dim started As String = RunUpdater("1 1 x", UpdateList("ReadMe.txt=1.0"), UpdateList("Missing.txt=1", "Blocked.txt=1", "ReadMe.txt=1.1"))
+        For Each failed As String In {"Missing.txt", "Blocked.txt"}
+            Assert.Equal(4, requests.FindAll(Function(name) name = failed).Count)
+        Next
         Assert.Null(Local("Missing.txt"))
         AssertUpdateFileEmpty()
         Assert.Equal("readme 1.1", Local("ReadMe.txt"))
@@ -126,7 +132,7 @@ Public Class UpdaterTests
     <Fact>
     Public Sub SilentRunAppliesTheUpdateAndStartsMainProgram()
         served("data/City.txt") = "city 1.0"
-        Dim started As String = RunUpdater("0 1 x", UpdateList(), UpdateList("data/City.txt=1.0"))
+        Dim started As String = RunUpdater("0 0 x", UpdateList(), UpdateList("data/City.txt=1.0"))
         Assert.Equal("city 1.0", Local("data/City.txt"))
         AssertUpdateFileEmpty()
         Assert.Equal("x", started)
