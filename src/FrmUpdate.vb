@@ -113,10 +113,9 @@ Public Class FrmUpdate
                     If (Me.Lv_List.Items.Count <= 0) Then
                         Me.Label3.Text = "您已经是最新版了..."
                         Try
-                            Process.Start((CStr(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath)) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
+                            Process.Start((If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
                         Catch exception2 As Exception
-                            Dim exception3 As Exception = exception2
-                            MessageBox.Show(exception3.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                            MessageBox.Show(exception2.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
                             ClassFileLog.WriteLog(exception2.Message & "------  错误    AddItem;")
                         End Try
                         Application.Exit()
@@ -130,16 +129,15 @@ Public Class FrmUpdate
                 If (Str1 = 888) Then
                     Me.Timer1.Enabled = False
                 Else
-                    Me.Lv_List.Items.Item(Str1).SubItems.Item(3).Text = Mid(CStr(((CDbl(Str2) / CDbl(Str3)) * CDbl(100))), 1, 5) & "%"
-                    Me.ProgressBar1.Value = CInt(((CDbl(Str2) / CDbl(Str3)) * CDbl(100)))
+                    Me.Lv_List.Items.Item(Str1).SubItems.Item(3).Text = Mid(CStr(((CDbl(Str2) / CDbl(Str3)) * 100)), 1, 5) & "%"
+                    Me.ProgressBar1.Value = CInt(((CDbl(Str2) / CDbl(Str3)) * 100))
                 End If
             Else
                 Dim d As New AddItemCallback(AddressOf Me.AddItem)
                 Me.Invoke(d, New Object() {Str1, Str2, Str3})
             End If
         Catch exception4 As Exception
-            Dim exception5 As Exception = exception4
-            MessageBox.Show(exception5.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            MessageBox.Show(exception4.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
             ClassFileLog.WriteLog(exception4.Message & "------  错误    AddItem2;")
         End Try
     End Sub
@@ -162,7 +160,7 @@ Public Class FrmUpdate
                             ClassFileLog.WriteLog(verText & "------  错误    right;")
                             Dim byteText As String = Me.DowntheNodeList.Item(index).Item("Byte").InnerText
                             ClassFileLog.WriteLog(byteText & "------  错误    text;")
-                            Dim key As String = (CStr(Me.Updateserver) & innerText)
+                            Dim key As String = Me.Updateserver & innerText
                             ClassFileLog.WriteLog(key & "------  错误    key;")
                             Dim str5 As String = Me.DownFliePath & innerText.Replace("/", "\")
                             ClassFileLog.WriteLog(str5 & "------  错误    str5;")
@@ -191,10 +189,9 @@ Public Class FrmUpdate
                     If (Me.Lv_List.Items.Count <= 0) Then
                         Me.Label3.Text = "您已经是最新版了..."
                         Try
-                            Process.Start((CStr(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath)) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
+                            Process.Start((If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
                         Catch exception2 As Exception
-                            Dim exception3 As Exception = exception2
-                            MessageBox.Show(exception3.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                            MessageBox.Show(exception2.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
                             ClassFileLog.WriteLog(exception2.Message & "------  错误    AddItem;")
                         End Try
                         Application.Exit()
@@ -208,8 +205,8 @@ Public Class FrmUpdate
                 If (Str1 = 888) Then
                     Me.Timer1.Enabled = False
                 Else
-                    Me.Lv_List.Items.Item(Str1).SubItems.Item(3).Text = Mid(CStr(((CDbl(Str2) / CDbl(Str3)) * CDbl(100))), 1, 5) & "%"
-                    Me.ProgressBar1.Value = CInt(((CDbl(Str2) / CDbl(Str3)) * CDbl(100)))
+                    Me.Lv_List.Items.Item(Str1).SubItems.Item(3).Text = Mid(CStr(((CDbl(Str2) / CDbl(Str3)) * 100)), 1, 5) & "%"
+                    Me.ProgressBar1.Value = CInt(((CDbl(Str2) / CDbl(Str3)) * 100))
                 End If
             Else
                 Dim d As New AddItemCallback(AddressOf Me.AddItem)
@@ -217,8 +214,7 @@ Public Class FrmUpdate
                 ClassFileLog.WriteLog("------  错误    AddItemCallback method...;")
             End If
         Catch exception4 As Exception
-            Dim exception5 As Exception = exception4
-            MessageBox.Show(exception5.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            MessageBox.Show(exception4.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
             ClassFileLog.WriteLog(exception4.Message & "------  错误    AddItem2;")
         End Try
     End Sub
@@ -251,9 +247,8 @@ Public Class FrmUpdate
         Me.Button2.Enabled = False
         If (Me.Lv_List.Items.Count = 0) Then
             Try
-                Process.Start((CStr(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath)) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
-            Catch exception1 As Exception
-                Dim exception2 As Exception = exception1
+                Process.Start((If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
+            Catch exception2 As Exception
                 MessageBox.Show(exception2.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 ClassFileLog.WriteLog(exception2.Message & "------  错误    BeginUpdateFiles;")
             End Try
@@ -263,7 +258,6 @@ Public Class FrmUpdate
             While enumerator.MoveNext
                 Dim current As DictionaryEntry = DirectCast(enumerator.Current, DictionaryEntry)
                 Dim str As String = CStr(current.Key).ToLower
-                Dim str2 As String = Me.SoftName.ToLower
                 If str.Contains(Me.SoftName.ToLower & ".exe") OrElse str.Contains(".rsm") OrElse str.Contains(".dll") Then
                     Dim _Process As Diagnostics.Process = Nothing
 
@@ -358,7 +352,6 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
                 Return True
 
             Catch exception1 As Exception
-                Dim exception2 As Exception = exception1
                 ClassFileLog.WriteLog(exception1.Message + "------  错误函数 DownFile()")
                 Return False
             End Try
@@ -408,12 +401,12 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
             Dim copyFile As DirectoryInfo = Nothing
             Dim createdir As DirectoryInfo = Nothing
             Try
-                copyFile = New DirectoryInfo(CStr(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath)) & "\UpdateFile\")
+                copyFile = New DirectoryInfo(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath) & "\UpdateFile\")
             Catch ex As Exception
                 ClassFileLog.WriteLog(ex.Message + "------  错误   copyFile = new DirectoryInfo.....")
             End Try
             Try
-                createdir = New DirectoryInfo(CStr(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath)) & "\")
+                createdir = New DirectoryInfo(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath) & "\")
             Catch ex As Exception
                 ClassFileLog.WriteLog(ex.Message + "------  错误    createdir = new DirectoryInfo...;")
             End Try
@@ -450,15 +443,13 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
 
 
         Catch exception1 As Exception
-            Dim exception3 As Exception = exception1
-            MessageBox.Show(exception3.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            MessageBox.Show(exception1.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
             ClassFileLog.WriteLog(exception1.Message + "------  错误函数名称  download  ")
         End Try
         Try
-            Process.Start((CStr(If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath)) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
+            Process.Start((If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, (Application.StartupPath.Length - 1)), Application.StartupPath) & "\" & Me.SoftName & ".exe"), Me.OpenArgs)
         Catch exception4 As Exception
-            Dim exception5 As Exception = exception4
-            MessageBox.Show(exception5.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            MessageBox.Show(exception4.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
             ClassFileLog.WriteLog(exception4.Message + "------  错误函数名称   Process.Start((..  ")
         End Try
         Application.Exit()
@@ -484,7 +475,7 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
     Private Sub DownLoadxml()
         Try
             Dim destinationFilename As String = Me.DownFliePath & "UpdateList.xml"
-            Me.DownFile(CStr((Me.Updateserver & "UpdateList.xml")), destinationFilename, 888)
+            Me.DownFile(Me.Updateserver & "UpdateList.xml", destinationFilename, 888)
             Dim document As New XmlDocument
             document.XmlResolver = Nothing
             document.Load(destinationFilename)
@@ -494,7 +485,6 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
                 Me.AddItem(999, "", "")
             End If
         Catch exception1 As Exception
-            Dim exception2 As Exception = exception1
             ClassFileLog.WriteLog(exception1.Message + "------  错误函数名称 DownLoadxml")
         End Try
     End Sub
@@ -526,7 +516,6 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
             Loop
 
         Catch exception1 As Exception
-            Dim exception2 As Exception = exception1
             ClassFileLog.WriteLog(exception1.Message + "------  错误函数名称 ReadXml")
         End Try
     End Sub
@@ -534,7 +523,7 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs)
         Me.m += 1
         Me.Label3.Text = "正在获取更新列表,请稍等..." & CStr(Me.m)
-        If (Me.m > &H28) Then
+        If (Me.m > 40) Then
             Me.Label3.Text = "网络出错,或是更新服务器未打开,请稍后再试..."
         End If
     End Sub
