@@ -5,7 +5,7 @@ Imports System.Xml
 Imports Customerinfo.operateHelper
 
 Public Class FrmUpdate
-    Private DownFliePath As String
+    Private DownFilePath As String
     Private DowntheNodeList As XmlNodeList
     Private LastUpdateTime As String
     Private m As Integer
@@ -51,7 +51,7 @@ Public Class FrmUpdate
 
     Private Sub BeginUpdate()
         Me.UpdateFilePath = If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, Application.StartupPath.Length - 1), Application.StartupPath) + "\UpdateList.xml"
-        Me.DownFliePath = If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, Application.StartupPath.Length - 1), Application.StartupPath) + "\UpdateFile\"
+        Me.DownFilePath = If(Application.StartupPath.EndsWith("\"), Application.StartupPath.Substring(0, Application.StartupPath.Length - 1), Application.StartupPath) + "\UpdateFile\"
         Me.UpdateDownList = New Specialized.OrderedDictionary
         Me.Updatelist = New Hashtable
         Me.InitializeComponent()
@@ -65,8 +65,8 @@ Public Class FrmUpdate
             Me.button1.Font = New Font("宋体", 11, FontStyle.Bold, GraphicsUnit.Point, 134)
             Me.button1.ForeColor = Color.FromArgb(22, 62, 74)
             Me.button1.Text = "取消"
-            If Not Directory.Exists(Me.DownFliePath) Then
-                MkDir(Me.DownFliePath)
+            If Not Directory.Exists(Me.DownFilePath) Then
+                MkDir(Me.DownFilePath)
             End If
             Me.ReadXml()
             Me.s = 0
@@ -83,11 +83,11 @@ Public Class FrmUpdate
         End Try
     End Sub
 
-    Private Sub AddItem22(ByVal Str1 As Integer, ByVal Str2 As String, ByVal Str3 As String)
+    Private Sub AddItem22(ByVal row As Integer, ByVal doneBytes As String, ByVal totalBytes As String)
         Try
             Application.DoEvents()
             If Not Me.InvokeRequired Then
-                If (Str1 = 999) Then
+                If (row = 999) Then
                     Dim index As Integer = 0
                     Do While (index <= (Me.DowntheNodeList.Count - 1))
                         Try
@@ -95,13 +95,13 @@ Public Class FrmUpdate
                             Dim verText As String = Me.DowntheNodeList.Item(index).Item("Ver").InnerText
                             Dim byteText As String = Me.DowntheNodeList.Item(index).Item("Byte").InnerText
                             Dim key As String = Me.Updateserver + innerText
-                            Dim str5 As String = Me.DownFliePath & innerText.Replace("/", "\")
-                            If IsInsideFolder(Me.DownFliePath, str5) AndAlso Me.Updatelist.Item(innerText) <> verText Then
+                            Dim localPath As String = Me.DownFilePath & innerText.Replace("/", "\")
+                            If IsInsideFolder(Me.DownFilePath, localPath) AndAlso Me.Updatelist.Item(innerText) <> verText Then
                                 Dim item As ListViewItem = Me.Lv_List.Items.Add(innerText)
                                 item.SubItems.Add(verText)
                                 item.SubItems.Add(byteText)
                                 item.SubItems.Add("0%")
-                                Me.UpdateDownList.Add(key, str5)
+                                Me.UpdateDownList.Add(key, localPath)
                             End If
 
                         Catch exception1 As Exception
@@ -126,15 +126,15 @@ Public Class FrmUpdate
                     End If
                     Return
                 End If
-                If (Str1 = 888) Then
+                If (row = 888) Then
                     Me.Timer1.Enabled = False
                 Else
-                    Me.Lv_List.Items.Item(Str1).SubItems.Item(3).Text = Mid(CStr(((CDbl(Str2) / CDbl(Str3)) * 100)), 1, 5) & "%"
-                    Me.ProgressBar1.Value = CInt(((CDbl(Str2) / CDbl(Str3)) * 100))
+                    Me.Lv_List.Items.Item(row).SubItems.Item(3).Text = Mid(CStr(((CDbl(doneBytes) / CDbl(totalBytes)) * 100)), 1, 5) & "%"
+                    Me.ProgressBar1.Value = CInt(((CDbl(doneBytes) / CDbl(totalBytes)) * 100))
                 End If
             Else
                 Dim d As New AddItemCallback(AddressOf Me.AddItem)
-                Me.Invoke(d, New Object() {Str1, Str2, Str3})
+                Me.Invoke(d, New Object() {row, doneBytes, totalBytes})
             End If
         Catch exception4 As Exception
             MessageBox.Show(exception4.Message, "警告", MessageBoxButtons.OK, MessageBoxIcon.Hand)
@@ -142,13 +142,13 @@ Public Class FrmUpdate
         End Try
     End Sub
 
-    Public Delegate Sub AddItemCallback(ByVal Str1 As Integer, ByVal Str2 As String, ByVal Str3 As String)
+    Public Delegate Sub AddItemCallback(ByVal row As Integer, ByVal doneBytes As String, ByVal totalBytes As String)
 
-    Private Sub AddItem(ByVal Str1 As Integer, ByVal Str2 As String, ByVal Str3 As String)
+    Private Sub AddItem(ByVal row As Integer, ByVal doneBytes As String, ByVal totalBytes As String)
         Try
             Application.DoEvents()
             If Not Me.Label1.InvokeRequired Then
-                If (Str1 = 999) Then
+                If (row = 999) Then
                     ClassFileLog.WriteLog(Me.DowntheNodeList.Count.ToString & "------  错误    this.DowntheNodeList.Count.ToString();")
                     Dim index As Integer = 0
                     Do While (index <= (Me.DowntheNodeList.Count - 1))
@@ -162,9 +162,9 @@ Public Class FrmUpdate
                             ClassFileLog.WriteLog(byteText & "------  错误    text;")
                             Dim key As String = Me.Updateserver & innerText
                             ClassFileLog.WriteLog(key & "------  错误    key;")
-                            Dim str5 As String = Me.DownFliePath & innerText.Replace("/", "\")
-                            ClassFileLog.WriteLog(str5 & "------  错误    str5;")
-                            If IsInsideFolder(Me.DownFliePath, str5) AndAlso Me.Updatelist.Item(innerText) <> verText Then
+                            Dim localPath As String = Me.DownFilePath & innerText.Replace("/", "\")
+                            ClassFileLog.WriteLog(localPath & "------  错误    localPath;")
+                            If IsInsideFolder(Me.DownFilePath, localPath) AndAlso Me.Updatelist.Item(innerText) <> verText Then
                                 Dim str As String = ""
 
                                 Try
@@ -172,7 +172,7 @@ Public Class FrmUpdate
                                     Dim delegaterefurbish As New MyRefurbish(AddressOf setLvItems)
                                     Lv_List.Invoke(delegaterefurbish, New Object() {str})
 
-                                    Me.UpdateDownList.Add(key, str5)
+                                    Me.UpdateDownList.Add(key, localPath)
                                 Catch ex As Exception
                                     ClassFileLog.WriteLog("------   ListViewItem item     ;" + str)
                                 End Try
@@ -202,15 +202,15 @@ Public Class FrmUpdate
                     End If
                     Return
                 End If
-                If (Str1 = 888) Then
+                If (row = 888) Then
                     Me.Timer1.Enabled = False
                 Else
-                    Me.Lv_List.Items.Item(Str1).SubItems.Item(3).Text = Mid(CStr(((CDbl(Str2) / CDbl(Str3)) * 100)), 1, 5) & "%"
-                    Me.ProgressBar1.Value = CInt(((CDbl(Str2) / CDbl(Str3)) * 100))
+                    Me.Lv_List.Items.Item(row).SubItems.Item(3).Text = Mid(CStr(((CDbl(doneBytes) / CDbl(totalBytes)) * 100)), 1, 5) & "%"
+                    Me.ProgressBar1.Value = CInt(((CDbl(doneBytes) / CDbl(totalBytes)) * 100))
                 End If
             Else
                 Dim d As New AddItemCallback(AddressOf Me.AddItem)
-                Me.Invoke(d, New Object() {Str1, Str2, Str3})
+                Me.Invoke(d, New Object() {row, doneBytes, totalBytes})
                 ClassFileLog.WriteLog("------  错误    AddItemCallback method...;")
             End If
         Catch exception4 As Exception
@@ -474,7 +474,7 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
 
     Private Sub DownLoadxml()
         Try
-            Dim destinationFilename As String = Me.DownFliePath & "UpdateList.xml"
+            Dim destinationFilename As String = Me.DownFilePath & "UpdateList.xml"
             Me.DownFile(Me.Updateserver & "UpdateList.xml", destinationFilename, 888)
             Dim document As New XmlDocument
             document.XmlResolver = Nothing
