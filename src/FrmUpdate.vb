@@ -8,11 +8,11 @@ Public Class FrmUpdate
     Private DownFilePath As String
     Private DowntheNodeList As XmlNodeList
     Private LastUpdateTime As String
-    Private m As Integer
+    Private waitSeconds As Integer
     Private meText As String
     Private SoftName As String
     Private T As Thread 'Thread
-    Private s As Integer
+    Private listLoads As Integer
     Private theNodeList As XmlNodeList
     Private UpdateDownList As Specialized.OrderedDictionary
     Private UpdateFilePath As String
@@ -69,7 +69,7 @@ Public Class FrmUpdate
                 MkDir(Me.DownFilePath)
             End If
             Me.ReadXml()
-            Me.s = 0
+            Me.listLoads = 0
             Me.Label1.Text = Me.meText & "在线升级"
             Me.Label3.Text = "正在获取最新文件,请稍等..."
             Me.Label5.Text = "最近更新:" & Me.LastUpdateTime
@@ -480,8 +480,8 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
             document.XmlResolver = Nothing
             document.Load(destinationFilename)
             Me.DowntheNodeList = document.SelectNodes("/AutoUpdater/Files")
-            Me.s += 1
-            If (Me.s <= 1) Then
+            Me.listLoads += 1
+            If (Me.listLoads <= 1) Then
                 Me.AddItem(999, "", "")
             End If
         Catch exception1 As Exception
@@ -521,9 +521,9 @@ MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResul
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As EventArgs)
-        Me.m += 1
-        Me.Label3.Text = "正在获取更新列表,请稍等..." & CStr(Me.m)
-        If (Me.m > 40) Then
+        Me.waitSeconds += 1
+        Me.Label3.Text = "正在获取更新列表,请稍等..." & CStr(Me.waitSeconds)
+        If (Me.waitSeconds > 40) Then
             Me.Label3.Text = "网络出错,或是更新服务器未打开,请稍后再试..."
         End If
     End Sub
